@@ -128,7 +128,9 @@ Public NotInheritable Class MockLicenseProvider
         End If
 
         ' Signing must come after Status and ExpiresAtUtc are final. Signature itself is not in
-        ' the payload.
+        ' the payload. The token file keeps whole milliseconds only, so the expiry is cut to them
+        ' before signing, or the stored token could never verify.
+        newState.ExpiresAtUtc = newState.ExpiresAtUtc.AddTicks(-(newState.ExpiresAtUtc.Ticks Mod TimeSpan.TicksPerMillisecond))
         newState.Signature = SignState(newState)
         Dim tokenDocument As LicenseTokenDocument = New LicenseTokenDocument() With {
             .IssuedAtUtc = DateTime.UtcNow,
