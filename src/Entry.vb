@@ -2,6 +2,7 @@ Imports System.Security.Cryptography
 Imports System.Text
 Imports Infrastructure
 Imports Licensing
+Imports Updates
 Imports UCCNC
 
 Namespace Plugininterface
@@ -42,12 +43,30 @@ Namespace Plugininterface
                 Return
             End If
 
+            If Not String.IsNullOrEmpty(settings.UpdateManifestLocation) Then
+                RunUpdateCheck(New UpdateService(logger), settings, version)
+            End If
+
             _welcome = New StartupWelcomeWindow(version)
             _welcome.Show()
             _overlay = New UccncInteractionOverlayForm(Process.GetCurrentProcess().MainWindowHandle)
             _overlay.Show()
             _gate = New StartupChecklistGateForm(Sub() _host.PressButton(ButtonCode.Reset), Sub() _host.PressButton(ButtonCode.HomeAll), AddressOf CloseChecklist)
             _gate.Show()
+        End Sub
+
+        ' Each step's message goes to the status line; a later one replaces an earlier.
+        Private Sub RunUpdateCheck(updates As IUpdateService, settings As PluginSettings, version As String)
+            Dim check As UpdateCheckResult = updates.CheckForUpdate(settings, version)
+            _host.SetStatus(check.Message)
+            If check.IsUpdateAvailable Then
+                Dim packagePath As String = updates.DownloadPackage(check.Manifest)
+                If updates.VerifyPackage(check.Manifest, packagePath) Then
+                    _host.SetStatus($"Update {check.Manifest.Version} downloaded to {packagePath} and verified.")
+                Else
+                    _host.SetStatus($"Update {check.Manifest.Version} failed download or verification.")
+                End If
+            End If
         End Sub
 
         ' Reset must come first; Home All before it is ignored. Both pressed closes the checklist.

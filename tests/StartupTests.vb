@@ -63,6 +63,19 @@ Public Class StartupTests
     End Sub
 
     <Fact>
+    Public Sub UpdateNamedInTheSettingsIsFoundAndVerified()
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim settingsPath As String = Path.Combine(Path.GetDirectoryName(LicenseTokenStore.ResolveDefaultTokenPath()), "settings.json")
+        File.WriteAllText(settingsPath, $"{{""UpdateManifestLocation"":""{UpdateTests.WriteManifest(folder, "99.0", "1.0", "")}""}}")
+        Try
+            Start(Nothing)
+        Finally
+            File.Delete(settingsPath)
+        End Try
+        Assert.Matches("^Update 99.0 downloaded to .*package.zip and verified.$", _host.StatusLine.Text)
+    End Sub
+
+    <Fact>
     Public Sub GateRefusesACloseItDidNotStart()
         Using gate As New StartupChecklistGateForm(Nothing, Nothing, Nothing)
             gate.Show()
