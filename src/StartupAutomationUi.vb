@@ -90,7 +90,6 @@ Friend NotInheritable Class UccncInteractionOverlayForm
             Return
         End If
 
-        Dim targetScreen As Screen
         Dim targetLeft As Integer
         Dim targetTop As Integer
         Dim targetRight As Integer
@@ -98,12 +97,9 @@ Friend NotInheritable Class UccncInteractionOverlayForm
         Dim targetWidth As Integer
         Dim targetHeight As Integer
 
-        targetScreen = Screen.FromHandle(_hostWindowHandle)
-
-        ' The left edge comes from the host's screen, not from the host window. The overlay
-        ' therefore runs from the screen's left edge to the host's right edge. Example: screen
-        ' left 0 and host rect 200,100 to 1400,900 give bounds 0,100,1400,800.
-        targetLeft = targetScreen.Bounds.Left
+        ' The overlay covers the host's own rect. Example: host rect 200,100 to 1400,900 gives
+        ' bounds 200,100,1200,800.
+        targetLeft = hostRect.Left
         targetTop = hostRect.Top
         targetRight = hostRect.Right
         targetBottom = hostRect.Bottom
