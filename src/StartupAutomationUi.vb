@@ -90,21 +90,10 @@ Friend NotInheritable Class UccncInteractionOverlayForm
             Return
         End If
 
-        Dim targetLeft As Integer
-        Dim targetTop As Integer
-        Dim targetRight As Integer
-        Dim targetBottom As Integer
-        Dim targetWidth As Integer
-        Dim targetHeight As Integer
-
         ' The overlay covers the host's own rect. Example: host rect 200,100 to 1400,900 gives
         ' bounds 200,100,1200,800.
-        targetLeft = hostRect.Left
-        targetTop = hostRect.Top
-        targetRight = hostRect.Right
-        targetBottom = hostRect.Bottom
-        targetWidth = targetRight - targetLeft
-        targetHeight = targetBottom - targetTop
+        Dim targetWidth As Integer = hostRect.Right - hostRect.Left
+        Dim targetHeight As Integer = hostRect.Bottom - hostRect.Top
 
         ' A zero or negative size from the host rect leaves the overlay where it was, instead of
         ' giving it an empty size.
@@ -112,7 +101,7 @@ Friend NotInheritable Class UccncInteractionOverlayForm
             Return
         End If
 
-        Dim targetBounds = New Rectangle(targetLeft, targetTop, targetWidth, targetHeight)
+        Dim targetBounds = New Rectangle(hostRect.Left, hostRect.Top, targetWidth, targetHeight)
         ' Bounds are only assigned when they change, so ticks every 100 ms do not keep moving the
         ' window when the host is still.
         If Me.Bounds <> targetBounds Then
